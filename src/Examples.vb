@@ -7,7 +7,7 @@ Imports System.Text
 Friend Module Examples
 
     ' make sure you change this value
-    Dim ConnStr As String = "Insert connection string here"
+    Friend ConnStr As String = "Insert connection string here"
 
     ''' <summary>
     ''' Returns one entry per distinct author and title pair, in author order and then title order,

@@ -82,8 +82,8 @@ Public Class SqlDbException
         MyBase.New(Message, InnerException)
         ' populate the properties with the SQL command and a copy of the SqlParameterList object
         Me.pCmdString = Command
-        ' Params must not be Nothing, because Copy is called on it.
-        Me.pParams = Params.Copy
+        ' Params can be Nothing, and then Parameters gives an empty list.
+        If Not (Params Is Nothing) Then Me.pParams = Params.Copy
 
     End Sub
 

@@ -1,0 +1,11 @@
+CREATE TABLE Inventory (
+    ISBN VARCHAR(20) NOT NULL PRIMARY KEY,
+    Author VARCHAR(100) NULL,
+    Title VARCHAR(200) NULL,
+    Price DECIMAL(10, 2) NULL,
+    InventoryCount INT NOT NULL
+);
+CREATE TABLE Sales (
+    ISBN VARCHAR(20) NOT NULL,
+    SaleDate DATETIME NOT NULL
+);
