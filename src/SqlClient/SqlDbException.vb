@@ -96,10 +96,10 @@ Public Class SqlDbException
     End Function
 
     ''' <summary>
-    ''' The text is identical to ToString, and no HTML encoding is applied.
+    ''' The text of ToString, HTML-encoded, since the message can hold parameter values.
     ''' </summary>
     Public Function ToHtmlString() As String
-        Return Me.ToString
+        Return Net.WebUtility.HtmlEncode(Me.ToString)
     End Function
 
 End Class

@@ -177,7 +177,7 @@ Namespace SqlClient
                     If .Count > 0 Then
                         Result.Append("<ul>")
                         For Each p As SqlParameter In Me
-                            Result.AppendFormat("<li>Parameter {0}: {1} ({2}, {3})</li>" & vbCrLf, p.ParameterName, p.Value, p.SqlDbType.ToString, p.Size)
+                            Result.AppendFormat("<li>Parameter {0}: {1} ({2}, {3})</li>" & vbCrLf, p.ParameterName, Net.WebUtility.HtmlEncode(Convert.ToString(p.Value)), p.SqlDbType.ToString, p.Size)
                         Next
                         Result.AppendLine("</ul>")
                     End If

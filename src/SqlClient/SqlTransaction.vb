@@ -26,18 +26,20 @@ Namespace SqlClient
                         ' Nothing
                     Catch ex As Exception
                         Throw New Exception(String.Format("Error disposing Transaction object: {0}", ex.Message), ex)
-                    End Try
-
-                    If Not (Cmd Is Nothing) Then
-                        If Not (Cmd.Transaction Is Nothing) Then Cmd.Transaction.Dispose()
-                        Cmd.Dispose()
-                    End If
-                    If Not (Conn Is Nothing) Then
-                        If Conn.State <> ConnectionState.Closed Then
-                            Conn.Close()
+                    Finally
+                        ' Even when the rollback fails, everything is released.
+                        If Not (Cmd Is Nothing) Then
+                            If Not (Cmd.Transaction Is Nothing) Then Cmd.Transaction.Dispose()
+                            Cmd.Dispose()
                         End If
-                        Conn.Dispose()
-                    End If
+                        If Not (Conn Is Nothing) Then
+                            If Conn.State <> ConnectionState.Closed Then
+                                Conn.Close()
+                            End If
+                            Conn.Dispose()
+                        End If
+                        IsDisposed = True
+                    End Try
                 End If
             End If
             IsDisposed = True
@@ -73,17 +75,18 @@ Namespace SqlClient
                 ' reused.
                 Cmd.Transaction = Conn.BeginTransaction
             Catch ex As Exception
+                ' The caller gets no object to dispose, so the command and connection are released here.
+                If Not (Cmd Is Nothing) Then Cmd.Dispose()
+                If Not (Conn Is Nothing) Then Conn.Dispose()
                 Throw New Exception(String.Format("Error creating SqlTransaction: {0}", ex.Message), ex)
             End Try
         End Sub
 
         Public Sub Commit()
             Try
-                ' Committing twice, or after Rollback, raises InvalidOperationException, which is
-                ' ignored, so the repeat call does nothing.
+                ' After Commit or Rollback the command holds no transaction, so a repeat call does
+                ' nothing. Any failure of the commit itself, such as a broken connection, is raised.
                 If Not (Cmd Is Nothing) AndAlso Not (Cmd.Transaction Is Nothing) Then Cmd.Transaction.Commit()
-            Catch ex As InvalidOperationException
-                ' Nothing
             Catch ex As Exception
                 Throw New Exception(String.Format("Error committing transaction: {0}", ex.Message), ex)
             End Try

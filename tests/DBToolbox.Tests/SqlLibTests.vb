@@ -102,15 +102,16 @@ Public Class SqlLibTests
     <Fact>
     Public Sub FailuresRaiseSqlDbExceptionWithTheCommandAndParameters()
         Dim Sql As String = "INSERT INTO NoSuchTable (Name, Age) VALUES (@Name, @Age)"
-        Dim Ex As SqlDbException = Assert.Throws(Of SqlDbException)(Function() SqlLib.Execute(Sql, Person("Ann", 5), Cs))
+        Dim Ex As SqlDbException = Assert.Throws(Of SqlDbException)(Function() SqlLib.Execute(Sql, Person("<b>Ann</b>", 5), Cs))
         Assert.Contains(Sql, Ex.Message)
-        Assert.Contains("@Name = Ann", Ex.Message)
+        Assert.Contains("@Name = <b>Ann</b>", Ex.Message)
         Assert.Contains("@Age = 5", Ex.Message)
         Assert.Contains("no such table", Assert.IsType(Of SqlException)(Ex.InnerException).Message)
         Assert.Equal(Sql, Ex.CommandString)
         Assert.Equal(Of Object)(5, Ex.Parameters("@Age").Value)
         Assert.Contains(Ex.Message, Ex.ToString())
-        Assert.Equal(Ex.ToString(), Ex.ToHtmlString())
+        Assert.Contains("@Name = &lt;b&gt;Ann&lt;/b&gt;", Ex.ToHtmlString())
+        Assert.DoesNotContain("<b>", Ex.ToHtmlString())
 
         ' without parameters the command still comes back in a SqlDbException
         Ex = Assert.Throws(Of SqlDbException)(Function() SqlLib.OpenRecordset("SELECT * FROM NoSuchTable", Nothing, Cs))

@@ -52,6 +52,8 @@ Public Class SqlParameterListTests
         List.Add("@Name", SqlDbType.VarChar, "Ann")
         Assert.Equal("Parameter @Id: 7 (Int, 0)" & vbCrLf & "Parameter @Name: Ann (VarChar, 3)" & vbCrLf, List.ToString())
         Assert.Equal("<ul><li>Parameter @Id: 7 (Int, 0)</li>" & vbCrLf & "<li>Parameter @Name: Ann (VarChar, 3)</li>" & vbCrLf & "</ul>" & Environment.NewLine, List.ToStringHtml())
+        List("@Name").Value = "<b>Ann</b>"
+        Assert.Contains("<li>Parameter @Name: &lt;b&gt;Ann&lt;/b&gt; (VarChar, 10)</li>", List.ToStringHtml())
     End Sub
 
 End Class
