@@ -40,7 +40,7 @@ Public NotInheritable Class DbLib
     Public Shared Function CharToBool(ByVal Obj As Object) As Boolean
 
         ' converts an object to its string form, then to a boolean value
-        CharToBool = Dblib.CharToBool(Dblib.ToStr(Obj))
+        CharToBool = DbLib.CharToBool(DbLib.ToStr(Obj))
 
     End Function
 
@@ -68,13 +68,12 @@ Public NotInheritable Class DbLib
         If Value Is Nothing OrElse Value Is DBNull.Value Then
             Ret = False
         Else
-            Dim b As Boolean = True
             ' A numeric value is True only if CInt gives a non-zero result, so "2" is True and
             ' "0.4" is False. Values outside the Integer range throw OverflowException. Apart from
             ' numbers, only "Y" or "y" gives True; unlike CharToBool, "T" does not.
-            If (IsNumeric(Value) AndAlso CInt(Value) <> 0) = b Then
+            If IsNumeric(Value) AndAlso CInt(Value) <> 0 Then
                 Ret = True
-            ElseIf b = (Value.ToString.ToUpper = "Y") Then
+            ElseIf Value.ToString.ToUpper = "Y" Then
                 Ret = True
             End If
         End If
