@@ -80,13 +80,13 @@ Namespace SqlClient
                 If Me.Find(ParameterName) Is Nothing Then
                     Throw New ArgumentException(String.Format("Collection does not contain an element '{0}'.", ParameterName))
                 Else
-                    Dim I1 As Integer = 0
-                    For I1 = 0 To Me.Count - 1
-                        If String.Compare(Item(I1).ParameterName, ParameterName, True) = 0 Then
+                    Dim Index As Integer = 0
+                    For Index = 0 To Me.Count - 1
+                        If String.Compare(Item(Index).ParameterName, ParameterName, True) = 0 Then
                             Exit For
                         End If
                     Next
-                    Return Item(I1)
+                    Return Item(Index)
                 End If
             End Get
             Set(ByVal Value As SqlParameter)

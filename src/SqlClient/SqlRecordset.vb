@@ -88,10 +88,10 @@ Namespace SqlClient
             Get
                 Return pTable
             End Get
-            Friend Set(ByVal Table_ As DataTable)
+            Friend Set(ByVal Value As DataTable)
                 ' Copies the table so it survives disposal of the DataSet it came from. Passing
                 ' Nothing throws.
-                pTable = Table_.Copy
+                pTable = Value.Copy
             End Set
         End Property
 
