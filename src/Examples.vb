@@ -180,12 +180,12 @@ Friend Module Examples
         Else
             'StartDate.HasValue = False
             If EndDate.HasValue Then
-                ' With neither date given, no clause is added and every sale of the ISBN is
-                ' counted.
                 sql.Append("AND SaleDate <= @EndDate")
                 pl.Add("@EndDate", SqlDbType.DateTime, _
                     EndDate.Value.ToString("yyyy-MM-dd 23:59:59"))
             Else
+                ' With neither date given, no clause is added and every sale of the ISBN is
+                ' counted.
                 ' do nothing but avoid a run-time exception
             End If
         End If
